@@ -32,13 +32,7 @@ Public Class clsItemList
             szColumn = UCase(szColumn)
             If Not mGrid.Columns.Contains(szColumn) Then
                 mGrid.Columns(mGrid.Columns.Add(szColumn, szColumn)).SortMode = DataGridViewColumnSortMode.NotSortable
-                ' The grid holds rows only once it has a column.
-                If mGrid.RowCount <> mlCount Then
-                    mGrid.RowCount = mlCount
-                    For i As Integer = 0 To mlCount - 1
-                        ShowStatus(i)
-                    Next
-                End If
+                SetRowCount()
             End If
             mGrid.Rows(lRow).Cells(szColumn).Value = value
         End Set
@@ -54,7 +48,7 @@ Public Class clsItemList
                 mStatus.Add(Status.Fresh)
             Loop
             If mStatus.Count > value Then mStatus.RemoveRange(value, mStatus.Count - value)
-            If mGrid.ColumnCount > 0 Then mGrid.RowCount = value
+            SetRowCount()
         End Set
     End Property
 
@@ -81,6 +75,16 @@ Public Class clsItemList
             ShowStatus(lRow)
         End Set
     End Property
+
+    ''' <summary>The grid holds rows only once it has a column.</summary>
+    Private Sub SetRowCount()
+        Dim lOld As Integer = mGrid.RowCount
+        If mGrid.ColumnCount = 0 Then Exit Sub
+        mGrid.RowCount = mlCount
+        For i As Integer = lOld To mlCount - 1
+            ShowStatus(i)
+        Next
+    End Sub
 
     Private Sub ShowStatus(ByVal lRow As Integer)
         If lRow >= mGrid.RowCount Then Exit Sub
