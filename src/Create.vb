@@ -176,7 +176,7 @@ Module Create
                     'console beschreiben
                     szError = AssembleStimulus(gblnShowStimulus)
                     If Len(szError) Then GoTo CreateStimulus_Error
-                    frmMain.SetOutputStatus(0, 0)
+                    frmMain.SetOutputStatus(lCh, 0)
                     szStimName = gstRight.szStimFile
 
                     CloseStimulus()
