@@ -61,12 +61,13 @@ Public Class StimulationTests
     <Fact>
     Public Sub WaitForReadyTimesOutAndWaitHPEndsOnCancel()
         Dim sngTime As Decimal
-        Dim swWait As Stopwatch = Stopwatch.StartNew
+        Dim swWait As New Stopwatch
         UseTempData()
         WriteStim("long", 1001) ' 100000 ticks of 5 µs: 500 ms
         Implant.Connect()
         Try
             Assert.Equal("", LoadStimulationFile("long", "long"))
+            swWait.Start()
             Assert.Equal("", StartStimulation())
             Assert.Contains("busy", WaitForReady(50))
             Assert.Equal("", WaitForReady(2000))
