@@ -16,7 +16,7 @@ Module EventsSettings
         glNtaCalc = CInt(Val(gconstExp(8).varValue))
         glStepSizeBegin = CInt(Val(gconstExp(9).varValue))
         glStepSizeEnd = CInt(Val(gconstExp(10).varValue))
-        gsStepSizeFactor = CSng(Val(gconstExp(11).varValue))
+        gsStepSizeFactor = Val(gconstExp(11).varValue)
         gsTerminateITD = CSng(Val(gconstExp(12).varValue))
         gConditionRef = VariableList(0)
         gCondition = VariableList(1)

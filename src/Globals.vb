@@ -92,7 +92,7 @@ Module Globals
     Public glNtaCalc As Integer
     Public glStepSizeBegin As Integer
     Public glStepSizeEnd As Integer
-    Public gsStepSizeFactor As Single
+    Public gsStepSizeFactor As Double
     Public gsTerminateITD As Single
     Public gConditionRef() As String
     Public gCondition() As String

@@ -56,8 +56,10 @@ Public Class AdaptiveTests
             ' Down after N correct, up after a wrong answer.
             Assert.Equal("", StepAfter("CORRECT", "1 1"))
             Assert.Equal("400 400 394", .Item(0, "ALL ITDS"))
+            ' After a turnaround the step is 6 * 0.7.
+            .Item(0, "TURNAROUNDS") = "400"
             Assert.Equal("", StepAfter("CORRECT", "1 1 0"))
-            Assert.Equal("400 400 394 400", .Item(0, "ALL ITDS"))
+            Assert.Equal("400 400 394 398.2", .Item(0, "ALL ITDS"))
             ' Clamped at 0.
             .Item(0, "ALL ITDS") = "3 3"
             Assert.Equal("", StepAfter("CORRECT", "1 1"))

@@ -7,7 +7,7 @@ Public Class StartTests
         Assert.Equal(250, glStimLength)
         Assert.Equal(4, glNta)
         Assert.Equal(2, glNtaCalc)
-        Assert.Equal(0.7!, gsStepSizeFactor)
+        Assert.Equal(0.7, gsStepSizeFactor)
         Assert.Equal(1000.0!, gsTerminateITD)
         Assert.Equal(New String() {"A", "AB"}, gCondition)
         Assert.Equal(New String() {"2500", "5000"}, gIPOff)
