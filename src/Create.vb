@@ -190,6 +190,7 @@ Module Create
         Exit Function
 
 CreateStimulus_Error:
+        CloseStimulus()
         CreateStimulus = "CreateStimulus, Channel " & Proc.TStr(lCh) & ": " & szError
 
         Exit Function
@@ -313,10 +314,10 @@ CreateStimulus_Error:
                             strTemp = szListParts(0)
                             If UBound(szListParts) > 0 Then
                                 For i = 1 To UBound(szListParts)
-                                    strTemp = strTemp & " " & szListParts(i)
+                                    strTemp = strTemp & "] [" & szListParts(i)
                                 Next
                             End If
-                            .Item(lRow, "AMPS") = strTemp
+                            .Item(lRow, "AMPS") = strTemp & "]"
                         End If
 
                         ' The last entry holds the most recent amplitudes in the order A L, A R, B
@@ -374,10 +375,10 @@ CreateStimulus_Error:
                             ' 3down1up -> Zählliste Anzahl / 4 = ganzzahlig?
                             lInversionCount = i
                             ' The step is applied only when that run is a whole multiple of
-                            ' gconstExp(5). With a value of 3, runs of 3 and 6 move the amplitudes
+                            ' gconstExp(13). With a value of 3, runs of 3 and 6 move the amplitudes
                             ' and a run of 4 does not. The setting must be non-zero, because
                             ' integer Mod by zero raises an exception.
-                            lReCount2 = CInt(lInversionCount) Mod CInt(Val(gconstExp(5).varValue))
+                            lReCount2 = CInt(lInversionCount) Mod CInt(Val(gconstExp(13).varValue))
                             If lReCount2 = 0 Then
                                 ' Schwierigkeit
                                 If lDecisionRule = 0 Then 'links
@@ -558,7 +559,7 @@ CreateStimulus_Error:
                             ' Prüfen, ob Liste mit Schema abgearbeitet ist.
                             ' 3down1up -> Zählliste Anzahl / 4 = ganzzahlig?
                             lInversionCount = i
-                            lReCount = CInt(lInversionCount) Mod CInt(Val(gconstExp(5).varValue))
+                            lReCount = CInt(lInversionCount) Mod CInt(Val(gconstExp(13).varValue))
                             If lReCount = 0 Then
                                 ' Schwierigkeit erhöhen!
                                 sITD = sITD - sStepSize

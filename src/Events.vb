@@ -59,7 +59,7 @@ Module Events
 		' ********************
 		' Experimental constants
 		' ********************
-		ReDim gconstExp(12)
+		ReDim gconstExp(13)
 		With gconstExp(0)
 			.szName = "Stimulus Pulse Period"
 			.szDescription = "Sets the pulse period for electrode pairs A and B."
@@ -158,6 +158,14 @@ Module Events
 		With gconstExp(12)
 			.szName = "Terminate above"
 			.Flags = VariableFlags.vfUnit Or VariableFlags.vfStatic
+		End With
+		With gconstExp(13)
+			.szName = "N of N-down 1-up Rule"
+			.szDescription = "Number of answers in a row (correct, or equal to the decision rule) after which the adaptive procedures take a step."
+			.Flags = VariableFlags.vfNumeric Or VariableFlags.vfIntegerValue Or VariableFlags.vfExpValue Or VariableFlags.vfDynrange Or VariableFlags.vfPositive
+			.varDefault = "2"
+			.dMin = 1
+			.dMax = 100
 		End With
 		' ********************
 		' Experimental variables
@@ -1541,17 +1549,17 @@ LNextPart:
                         End If
                     Next lResponse
 
-                    ' With N = gconstExp(5).varValue, a correct answer is a turnaround when the
+                    ' With N = gconstExp(13).varValue, a correct answer is a turnaround when the
                     ' trailing run of correct answers is a multiple of N and the entry N places
                     ' before the end is "0". Example with N = 2: "0 1 1" is a turnaround, "1 1 1"
                     ' is not.
-                    j = sngThr Mod gconstExp(5).varValue
+                    j = sngThr Mod gconstExp(13).varValue
 
                     If j = 0 Then
                         ' At least N + 1 answers are needed before a turnaround can be found.
-                        If UBound(szResp) >= gconstExp(5).varValue Then
+                        If UBound(szResp) >= gconstExp(13).varValue Then
                             ' Turnaround
-                            If CDbl(szResp(UBound(szResp) - gconstExp(5).varValue)) = "0" Then
+                            If CDbl(szResp(UBound(szResp) - gconstExp(13).varValue)) = "0" Then
                                 Console.WriteLine("TURNAROUND")
 
                                 szResp = Split(Exp2.Item(Exp2.ItemIndex, "ALL ITDS"), " ")
@@ -1579,8 +1587,8 @@ LNextPart:
 
                                 szResp2 = Split(Exp2.Item(Exp2.ItemIndex, "TURNAROUNDS"), " ")
 
-                                Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Correct! #" & gconstExp(5).varValue & _
-                                                       "/" & gconstExp(5).varValue & "; Number of Turnarounds: " & _
+                                Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Correct! #" & gconstExp(13).varValue & _
+                                                       "/" & gconstExp(13).varValue & "; Number of Turnarounds: " & _
                                                        TStr(UBound(szResp2) + 1) & "/" & TStr(glNta))
 
                                 ' Reaching glNta turnarounds finishes the item after
@@ -1592,15 +1600,15 @@ LNextPart:
                                     Exp2.ItemStatus(Exp2.ItemIndex) = clsItemList.Status.FinishedOK
                                 End If
                             Else
-                                Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Correct! #" & gconstExp(5).varValue & _
-                                                       "/" & gconstExp(5).varValue)
+                                Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Correct! #" & gconstExp(13).varValue & _
+                                                       "/" & gconstExp(13).varValue)
                             End If
                         Else
-                            Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Correct! #" & gconstExp(5).varValue & _
-                                                   "/" & gconstExp(5).varValue)
+                            Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Correct! #" & gconstExp(13).varValue & _
+                                                   "/" & gconstExp(13).varValue)
                         End If
                     Else
-                        Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Correct! #" & TStr(j) & "/" & gconstExp(5).varValue)
+                        Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Correct! #" & TStr(j) & "/" & gconstExp(13).varValue)
                     End If
                 Else
 
@@ -1614,17 +1622,17 @@ LNextPart:
 
                     szResp = Split(Exp2.Item(Exp2.ItemIndex, "CORRECT"), " ")
 
-                    If UBound(szResp) >= gconstExp(5).varValue Then
+                    If UBound(szResp) >= gconstExp(13).varValue Then
                         ' Nothing assigned to an Integer gives 0, so the sum starts at zero.
                         lEndPos = Nothing
                         ' Sums the N answers before the new wrong one. If all were correct, the
                         ' sum equals N and this wrong answer is a turnaround. Example with N = 2:
                         ' "1 1 0" sums to 2.
-                        For i = 1 To gconstExp(5).varValue
+                        For i = 1 To gconstExp(13).varValue
                             lEndPos += Val(szResp(UBound(szResp) - i))
                         Next i
 
-                        If lEndPos = gconstExp(5).varValue Then
+                        If lEndPos = gconstExp(13).varValue Then
                             Console.WriteLine("TURNAROUND")
 
                             szResp = Split(Exp2.Item(Exp2.ItemIndex, "ALL ITDS"), " ")

@@ -4,6 +4,8 @@ Public Class AdaptiveTests
         StartProgram()
         gszDataDirectory = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "ExpSuiteAdaptive")).FullName
         glExpType = lExpType
+        ' Pair B's reference amplitude (constant 5) of 0 has no say in the adaptive rule.
+        gconstExp(5).varValue = "0"
         ItemList.Clear()
         ItemList.ItemCount = 1
         For i As Integer = 0 To UBound(szColumns) Step 2
@@ -21,7 +23,7 @@ Public Class AdaptiveTests
 
     <Fact>
     Public Sub LoudnessBalancingSteps()
-        ' Step 6 % of the dynamic range 20..120 is 6; the rule's N is constant 5 (2).
+        ' Step 6 % of the dynamic range 20..120 is 6; the rule's N is constant 13 (2).
         With Row(1, "REF. CONDITION", "A", "TARGET CONDITION", "A", "IP OFFSET", "0", "A START AMP L", "80", "A START AMP R", "80", "B START AMP L", "80", "B START AMP R", "80", "DEC. RULE", "0")
             Assert.Equal("", StepAfter("RESPONSES", ""))
             Assert.Equal("[80 80 80 80]", .Item(0, "AMPS"))
@@ -36,6 +38,10 @@ Public Class AdaptiveTests
             Assert.Equal("", StepAfter("RESPONSES", "0 0 0 1"))
             Assert.EndsWith("] [78 78 78 78]", .Item(0, "AMPS"))
             Assert.Equal(5, Split(.Item(0, "AMPS"), "] [").Length)
+            ' More amplitude vectors than answers: the unanswered ones are dropped, the rest kept apart.
+            .Item(0, "AMPS") = "[80 80 80 80] [74 74 74 74] [68 68 68 68]"
+            Assert.Equal("", StepAfter("RESPONSES", "0 1"))
+            Assert.Equal("[80 80 80 80] [74 74 74 74] [78 78 78 78]", .Item(0, "AMPS"))
             ' Rule 1 raises after its run; leaving THR..MCL ends the item.
             .Item(0, "DEC. RULE") = "1"
             .Item(0, "AMPS") = "[116 80 80 80] [116 80 80 80]"
