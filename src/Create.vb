@@ -46,7 +46,7 @@ Module Create
                     szError = NewStimulus(gstLeft)
                     If Len(szError) Then GoTo CreateStimulus_Error
                     frmMain.SetStatus("Stimulus for the left ear.")
-                    frmMain.SetOutputStatus(lCh, 1)
+                    frmMain.SetOutputStatus(lCh, frmMain.OUTPUTSTATUS.Calculating)
 
                     'Erstellung der Impulsfolge
                     Dim lElNum As Integer       'Electrodennummer
@@ -104,7 +104,7 @@ Module Create
                     'console beschreiben
                     szError = AssembleStimulus(gblnShowStimulus)
                     If Len(szError) Then GoTo CreateStimulus_Error
-                    frmMain.SetOutputStatus(0, 0)
+                    frmMain.SetOutputStatus(0, frmMain.OUTPUTSTATUS.Off)
                     ' The name is read back after assembly, so the caller gets the name stored on
                     ' the ear structure.
                     szStimName = gstLeft.szStimFile
@@ -126,7 +126,7 @@ Module Create
                     szError = NewStimulus(gstRight)
                     If Len(szError) Then GoTo CreateStimulus_Error
                     frmMain.SetStatus("Stimulus for the right ear.")
-                    frmMain.SetOutputStatus(lCh, 1)
+                    frmMain.SetOutputStatus(lCh, frmMain.OUTPUTSTATUS.Calculating)
 
                     'Erstellung der Impulsfolge
                     Dim lElNum As Integer       'Electrodennummer
@@ -176,7 +176,7 @@ Module Create
                     'console beschreiben
                     szError = AssembleStimulus(gblnShowStimulus)
                     If Len(szError) Then GoTo CreateStimulus_Error
-                    frmMain.SetOutputStatus(lCh, 0)
+                    frmMain.SetOutputStatus(lCh, frmMain.OUTPUTSTATUS.Off)
                     szStimName = gstRight.szStimFile
 
                     CloseStimulus()
