@@ -59,10 +59,10 @@ Module Create
                     astimParams(0) = New clsSTIMULUS
                     With astimParams(0)
                         .sAmp = CSng(sAAmpL)          'Amplitude
-                        .lElectrode = CInt(glAElL)      'Electrodennummer Word
+                        .lElectrode = glAElL      'Electrodennummer Word
                         ' Electrode numbers start at 1 and freqPar starts at 0, so electrode 1
                         ' reads freqPar(0).
-                        lElNum = CInt(.lElectrode - 1)  'Electrodennummer für Range
+                        lElNum = .lElectrode - 1  'Electrodennummer für Range
                         .lRange = gstLeft.freqPar(lElNum).lRange    'Range
                         .lPhDur = CInt(Math.Round(gstLeft.freqPar(lElNum).lPhDur / gstLeft.sTimeBase))
                         lPuiTot = lPuiTot + .lPhDur     'Gesamtdauer des Impulses
@@ -72,8 +72,8 @@ Module Create
                     astimParams(1) = New clsSTIMULUS
                     With astimParams(1)
                         .sAmp = CSng(sBAmpL)          'Amplitude
-                        .lElectrode = CInt(glBElL)      'Electrodennummer Word
-                        lElNum = CInt(.lElectrode - 1)  'Electrodennummer für Range
+                        .lElectrode = glBElL      'Electrodennummer Word
+                        lElNum = .lElectrode - 1  'Electrodennummer für Range
                         .lRange = gstLeft.freqPar(lElNum).lRange    'Range
                         .lPhDur = CInt(Math.Round(gstLeft.freqPar(lElNum).lPhDur / gstLeft.sTimeBase))
                         lPuiTot = lPuiTot + .lPhDur     'Gesamtdauer des Impulses
@@ -141,8 +141,8 @@ Module Create
                     astimParams(1) = New clsSTIMULUS
                     With astimParams(1)
                         .sAmp = CSng(sAAmpR)      'Amplitude
-                        .lElectrode = CInt(glAElR)      'Electrodennummer Word
-                        lElNum = CInt(.lElectrode - 1)  'Electrodennummer für Range
+                        .lElectrode = glAElR      'Electrodennummer Word
+                        lElNum = .lElectrode - 1  'Electrodennummer für Range
                         .lRange = gstRight.freqPar(lElNum).lRange    'Range
                         .lPhDur = CInt(Math.Round(gstRight.freqPar(lElNum).lPhDur / gstRight.sTimeBase))
                         lPuiTot = lPuiTot + .lPhDur     'Gesamtdauer des Impulses
@@ -152,8 +152,8 @@ Module Create
                     astimParams(2) = New clsSTIMULUS
                     With astimParams(2)
                         .sAmp = CSng(sBAmpR)          'Amplitude
-                        .lElectrode = CInt(glBElR)      'Electrodennummer Word
-                        lElNum = CInt(.lElectrode - 1)  'Electrodennummer für Range
+                        .lElectrode = glBElR      'Electrodennummer Word
+                        lElNum = .lElectrode - 1  'Electrodennummer für Range
                         .lRange = gstRight.freqPar(lElNum).lRange    'Range
                         .lPhDur = CInt(Math.Round(gstRight.freqPar(lElNum).lPhDur / gstRight.sTimeBase))
                         lPuiTot = lPuiTot + .lPhDur     'Gesamtdauer des Impulses
@@ -278,7 +278,7 @@ CreateStimulus_Error:
                 Dim lDecisionRule As Integer
                 Dim szListParts() As String
                 Dim sStepSize As Double
-                Dim lReCount2 As Long, lInversionCount As Single
+                Dim lReCount As Long
                 Dim strTemp As String
                 Dim szAmps() As String, lRespNum As Integer, szResponse() As String
                 Dim i As Integer, szTurnarounds() As String
@@ -373,13 +373,12 @@ CreateStimulus_Error:
 
                             ' Prüfen, ob Liste mit Schema abgearbeitet ist.
                             ' 3down1up -> Zählliste Anzahl / 4 = ganzzahlig?
-                            lInversionCount = i
                             ' The step is applied only when that run is a whole multiple of
                             ' gconstExp(13). With a value of 3, runs of 3 and 6 move the amplitudes
                             ' and a run of 4 does not. The setting must be non-zero, because
                             ' integer Mod by zero raises an exception.
-                            lReCount2 = CInt(lInversionCount) Mod CInt(Val(gconstExp(13).varValue))
-                            If lReCount2 = 0 Then
+                            lReCount = i Mod CInt(Val(gconstExp(13).varValue))
+                            If lReCount = 0 Then
                                 ' Schwierigkeit
                                 If lDecisionRule = 0 Then 'links
                                     ' Rule 0 lowers all four amplitudes after a completed run and
@@ -415,7 +414,7 @@ CreateStimulus_Error:
                         ' A new vector, rounded to one decimal, is appended only when no amplitude
                         ' entry is waiting for a response. This keeps one entry per answered
                         ' trial.
-                        If UBound(szListParts) <= UBound(szResponse) Then .Item(lRow, "Amps") = .Item(lRow, "AMPS") & " [" & Proc.TStr(Math.Round(sAAmpL, 1)) & " " & Proc.TStr(Math.Round(sAAmpR, 1)) & " " & Proc.TStr(Math.Round(sBAmpL, 1)) & " " & Proc.TStr(Math.Round(sBAmpR, 1)) & "]"
+                        If UBound(szListParts) <= UBound(szResponse) Then .Item(lRow, "AMPS") = .Item(lRow, "AMPS") & " [" & Proc.TStr(Math.Round(sAAmpL, 1)) & " " & Proc.TStr(Math.Round(sAAmpR, 1)) & " " & Proc.TStr(Math.Round(sBAmpL, 1)) & " " & Proc.TStr(Math.Round(sBAmpR, 1)) & "]"
 
                         ItemList.SetOptimalColWidth()
                     End If
@@ -492,12 +491,10 @@ CreateStimulus_Error:
                 Dim sAAmpR As Double, sBAmpL As Double, sBAmpR As Double
                 Dim szListParts() As String, sITD As Double
                 Dim sStepSize As Double
-                Dim lReCount As Long, lInversionCount As Single
+                Dim lReCount As Long
                 Dim strTemp As String
                 Dim szItd() As String, szCorrect() As String, lRespNum As Integer
                 Dim i As Integer, szTurnarounds() As String
-
-                lInversionCount = 0
 
                 With ItemList
                     szCondition = UCase(.Item(lRow, "TARGET CONDITION"))
@@ -558,8 +555,7 @@ CreateStimulus_Error:
 
                             ' Prüfen, ob Liste mit Schema abgearbeitet ist.
                             ' 3down1up -> Zählliste Anzahl / 4 = ganzzahlig?
-                            lInversionCount = i
-                            lReCount = CInt(lInversionCount) Mod CInt(Val(gconstExp(13).varValue))
+                            lReCount = i Mod CInt(Val(gconstExp(13).varValue))
                             If lReCount = 0 Then
                                 ' Schwierigkeit erhöhen!
                                 sITD = sITD - sStepSize
@@ -676,7 +672,6 @@ CreateStimSeq_ItemEnd:
     Private Function ConvertStepSize(ByVal sStepDR As Double, ByVal lElectrode As Long, ByVal Ear As Implant.EARTYPE) As Double
 
         Dim sThr As Double, sMCL As Double
-        Dim delta_i As Double
 
         Select Case Ear
             Case Implant.EARTYPE.LEFT
@@ -691,8 +686,7 @@ CreateStimSeq_ItemEnd:
         ' The result is rounded to a whole number with banker's rounding. Step 5, THR 100 and MCL
         ' 300 give 5*200/100 = 10. Step 1 with a range of 40 gives 0.4, which rounds to 0, so the
         ' amplitudes do not move.
-        delta_i = Math.Round((sStepDR * (sMCL - sThr)) / 100)
-        Return delta_i
+        Return Math.Round((sStepDR * (sMCL - sThr)) / 100)
 
     End Function
 
