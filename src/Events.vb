@@ -707,12 +707,12 @@ LError:
         Dim szRightMIR As String
         Dim sngTime As System.Decimal
         Dim lResponse As Int32
-        Dim sngThr As Single
+        Dim sngCorrectRun As Single
         Dim szAmp As String
         Dim i As Integer
         Dim j As Int64
         Dim k As Integer
-        Dim sngTurnarounds As Double
+        Dim sngLastITD As Double
         Dim szITD As String
 
         szError = ""
@@ -853,8 +853,8 @@ LError:
                     .ItemStatus(.ItemIndex) = clsItemList.Status.FinishedOK
                 Loop While Not .NextItem()
             Case 1  'Adaptive loudness balancing, 2AFC
-                Dim lStartPos As Integer
-                Dim sngStepsize As Single
+                Dim lDecisionRule As Integer
+                Dim sngRuleRun As Single
                 Dim BufferString As String
 
                 Dim Exp As clsItemList
@@ -1130,7 +1130,7 @@ LError:
                     If gblnCancel Then GoTo LCancel
                     If lResponse = 258 Then GoTo LCancel
 
-                    sngStepsize = 0
+                    sngRuleRun = 0
 
                     ' Any answered trial moves the item to Processing, so its history is not
                     ' cleared on the next visit.
@@ -1144,9 +1144,9 @@ LError:
                     End If
 
                     ' The decision rule, 0 or 1, is the response value whose pairs are counted.
-                    lStartPos = CInt(Val(Exp.Item(Exp.ItemIndex, "DEC. RULE")))
+                    lDecisionRule = CInt(Val(Exp.Item(Exp.ItemIndex, "DEC. RULE")))
 
-                    If lResponse = lStartPos Then
+                    If lResponse = lDecisionRule Then
 
                         ' RESPONSES is a space-separated list of 0 and 1.
                         If Len(Exp.Item(Exp.ItemIndex, "RESPONSES")) = 0 Then
@@ -1162,8 +1162,8 @@ LError:
                         ' responses equal the decision rule. Example: "1 0 0 0" with rule 0 gives
                         ' a run of 3.
                         For i = -UBound(Responses) To LBound(Responses)
-                            If CDbl(Responses(-i)) = lStartPos Then
-                                sngStepsize = sngStepsize + 1
+                            If CDbl(Responses(-i)) = lDecisionRule Then
+                                sngRuleRun = sngRuleRun + 1
                             Else
                                 Exit For
                             End If
@@ -1175,7 +1175,7 @@ LError:
                         ' exist. Runs of 4 or 6 find a rule response there and are not
                         ' turnarounds. Example with rule 0: "1 0 0" is a turnaround, "1 0 0 0 0"
                         ' is not.
-                        j = sngStepsize Mod 2
+                        j = sngRuleRun Mod 2
 
                         If j = 0 Then
                             ' j is set to 2 only for the status text. In the odd-run branch it
@@ -1183,7 +1183,7 @@ LError:
                             j = 2
                             If UBound(Responses) >= 2 Then
                                 ' Turnaround
-                                If CDbl(Responses(UBound(Responses) - 2)) <> lStartPos Then
+                                If CDbl(Responses(UBound(Responses) - 2)) <> lDecisionRule Then
                                     Console.WriteLine("TURNAROUND")
 
                                     Amps = Split(Exp.Item(Exp.ItemIndex, "AMPS"), "] ")
@@ -1252,10 +1252,10 @@ LError:
                             ' 0" is a turnaround, while "0 1 0" jumps to LNotTurnaround. Fewer
                             ' than three responses never count.
                             If Val(Responses(UBound(Responses) - 1)) + Val(Responses(UBound(Responses) - 2)) = 0 _
-                                    AndAlso lStartPos = 0 Then
+                                    AndAlso lDecisionRule = 0 Then
 
                             ElseIf Val(Responses(UBound(Responses) - 1)) + Val(Responses(UBound(Responses) - 2)) = 2 _
-                                    AndAlso lStartPos = 1 Then
+                                    AndAlso lDecisionRule = 1 Then
 
                             Else
                                 GoTo LNotTurnaround
@@ -1318,12 +1318,12 @@ LNextPart:
 
                 Dim szResp() As String
                 Dim szResp2() As String
-                Dim lEndPos As Integer
-                sngTurnarounds = 0
+                Dim lCorrectSum As Integer
+                sngLastITD = 0
                 szITD = ""
-                Dim Exp2 As clsItemList
+                Dim Exp As clsItemList
 
-                Exp2 = ItemList
+                Exp = ItemList
 
                 If glNta < 1 Then
                     szError = "Number of Turnarounds (" & TStr(glNta) & ") must be at least 1!" & vbCrLf & "(Settings -> Constants -> Turnarounds)"
@@ -1393,13 +1393,13 @@ LNextPart:
                 Call WaitHP(sngTime, 0)
 
                 ' deletation of old threshold and std value for current item
-                If Exp2.ItemStatus(Exp2.ItemIndex) = clsItemList.Status.Fresh Then
-                    Exp2.Item(Exp2.ItemIndex, "ALL ITDS") = ""
-                    Exp2.Item(Exp2.ItemIndex, "THR") = ""
-                    Exp2.Item(Exp2.ItemIndex, "STD") = ""
-                    Exp2.Item(Exp2.ItemIndex, "TURNAROUNDS") = ""
-                    Exp2.Item(Exp2.ItemIndex, "CORRECT") = ""
-                    Exp2.SetOptimalColWidth()
+                If Exp.ItemStatus(Exp.ItemIndex) = clsItemList.Status.Fresh Then
+                    Exp.Item(Exp.ItemIndex, "ALL ITDS") = ""
+                    Exp.Item(Exp.ItemIndex, "THR") = ""
+                    Exp.Item(Exp.ItemIndex, "STD") = ""
+                    Exp.Item(Exp.ItemIndex, "TURNAROUNDS") = ""
+                    Exp.Item(Exp.ItemIndex, "CORRECT") = ""
+                    Exp.SetOptimalColWidth()
                 End If
 
                 Call frmMain.SetStatus("Waiting for subject...")
@@ -1420,7 +1420,7 @@ LNextPart:
                 Call WaitHP(sngTime, 0)
 
                 ' Create stimulation sequence
-                szError = CreateStimSequence(Exp2.ItemIndex, szLeft, szLeftMIR, szRight, szRightMIR)
+                szError = CreateStimSequence(Exp.ItemIndex, szLeft, szLeftMIR, szRight, szRightMIR)
                 If Len(szError) Then
                     If szError = "SkipItem" Then
                         GoTo LNextPart2
@@ -1490,12 +1490,12 @@ LNextPart:
 
                 If WaitHP(sngTime, glPreStimVisu) Then GoTo LCancel
                 ' Start (target) stimulation
-                szResp = Split(Exp2.Item(Exp2.ItemIndex, "ALL ITDS"), " ")
+                szResp = Split(Exp.Item(Exp.ItemIndex, "ALL ITDS"), " ")
                 ' The last entry of ALL ITDS is shown in the status line. For a fresh item the
                 ' field is empty, Split yields one empty element and Val returns 0.
-                sngTurnarounds = Val(szResp(UBound(szResp)))
+                sngLastITD = Val(szResp(UBound(szResp)))
 
-                Call frmMain.SetStatus("Starting stimulation: " & "ITD " & sngTurnarounds.ToString & " us; " & "Target " & szITD)
+                Call frmMain.SetStatus("Starting stimulation: " & "ITD " & sngLastITD.ToString & " us; " & "Target " & szITD)
                 szError = StartStimulation()
                 If Len(szError) Then GoTo LError
                 Call frmExp.EnableResponse(True)
@@ -1523,27 +1523,27 @@ LNextPart:
                 If gblnCancel Then GoTo LCancel
                 If lResponse = 258 Then GoTo LCancel
 
-                sngThr = 0
+                sngCorrectRun = 0
 
-                Exp2.ItemStatus(Exp2.ItemIndex) = clsItemList.Status.Processing
+                Exp.ItemStatus(Exp.ItemIndex) = clsItemList.Status.Processing
 
                 If lResponse = k Then
                     Call frmExp.ShowNextScreen("Richtig", System.Drawing.Color.DarkGreen)
 
-                    If Len(Exp2.Item(Exp2.ItemIndex, "CORRECT")) = 0 Then
-                        Exp2.Item(Exp2.ItemIndex, "CORRECT") = "1"
+                    If Len(Exp.Item(Exp.ItemIndex, "CORRECT")) = 0 Then
+                        Exp.Item(Exp.ItemIndex, "CORRECT") = "1"
                     Else
-                        Exp2.Item(Exp2.ItemIndex, "CORRECT") = Exp2.Item(Exp2.ItemIndex, "CORRECT") & " 1"
+                        Exp.Item(Exp.ItemIndex, "CORRECT") = Exp.Item(Exp.ItemIndex, "CORRECT") & " 1"
                     End If
 
-                    szResp = Split(Exp2.Item(Exp2.ItemIndex, "CORRECT"), " ")
+                    szResp = Split(Exp.Item(Exp.ItemIndex, "CORRECT"), " ")
 
                     ' lResponse is reused as the loop counter, since the answer is not needed
                     ' after the comparison with k. The loop walks CORRECT from the newest entry
                     ' back and counts trailing correct answers.
                     For lResponse = -UBound(szResp) To LBound(szResp)
                         If Val(szResp(-lResponse)) = "1" Then
-                            sngThr = sngThr + 1
+                            sngCorrectRun = sngCorrectRun + 1
                         Else
                             Exit For
                         End If
@@ -1553,7 +1553,7 @@ LNextPart:
                     ' trailing run of correct answers is a multiple of N and the entry N places
                     ' before the end is "0". Example with N = 2: "0 1 1" is a turnaround, "1 1 1"
                     ' is not.
-                    j = sngThr Mod gconstExp(13).varValue
+                    j = sngCorrectRun Mod gconstExp(13).varValue
 
                     If j = 0 Then
                         ' At least N + 1 answers are needed before a turnaround can be found.
@@ -1562,8 +1562,8 @@ LNextPart:
                             If CDbl(szResp(UBound(szResp) - gconstExp(13).varValue)) = "0" Then
                                 Console.WriteLine("TURNAROUND")
 
-                                szResp = Split(Exp2.Item(Exp2.ItemIndex, "ALL ITDS"), " ")
-                                szResp2 = Split(Exp2.Item(Exp2.ItemIndex, "CORRECT"), " ")
+                                szResp = Split(Exp.Item(Exp.ItemIndex, "ALL ITDS"), " ")
+                                szResp2 = Split(Exp.Item(Exp.ItemIndex, "CORRECT"), " ")
                                 ' As in the loudness branch, ALL ITDS is cut to one entry per
                                 ' CORRECT entry. The last kept ITD then belongs to the answer that
                                 ' caused the turnaround.
@@ -1576,18 +1576,18 @@ LNextPart:
                                             szError = szError & " " & szResp(i)
                                         Next i
                                     End If
-                                    Exp2.Item(Exp2.ItemIndex, "ALL ITDS") = szError
+                                    Exp.Item(Exp.ItemIndex, "ALL ITDS") = szError
                                 End If
                                 szITD = szResp(UBound(szResp))
-                                If Len(Exp2.Item(Exp2.ItemIndex, "TURNAROUNDS")) = 0 Then
-                                    Exp2.Item(Exp2.ItemIndex, "TURNAROUNDS") = szITD
+                                If Len(Exp.Item(Exp.ItemIndex, "TURNAROUNDS")) = 0 Then
+                                    Exp.Item(Exp.ItemIndex, "TURNAROUNDS") = szITD
                                 Else
-                                    Exp2.Item(Exp2.ItemIndex, "TURNAROUNDS") = Exp2.Item(Exp2.ItemIndex, "TURNAROUNDS") & " " & szITD
+                                    Exp.Item(Exp.ItemIndex, "TURNAROUNDS") = Exp.Item(Exp.ItemIndex, "TURNAROUNDS") & " " & szITD
                                 End If
 
-                                szResp2 = Split(Exp2.Item(Exp2.ItemIndex, "TURNAROUNDS"), " ")
+                                szResp2 = Split(Exp.Item(Exp.ItemIndex, "TURNAROUNDS"), " ")
 
-                                Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Correct! #" & gconstExp(13).varValue & _
+                                Call frmMain.SetStatus("** Item: " & TStr(Exp.ItemIndex + 1) & " Correct! #" & gconstExp(13).varValue & _
                                                        "/" & gconstExp(13).varValue & "; Number of Turnarounds: " & _
                                                        TStr(UBound(szResp2) + 1) & "/" & TStr(glNta))
 
@@ -1595,48 +1595,47 @@ LNextPart:
                                 ' CalcThrStdForItemDA. A calculation error ends the run through
                                 ' LError.
                                 If UBound(szResp2) + 1 >= glNta Then
-                                    szError = CalcThrStdForItemDA(Exp2.ItemIndex)
+                                    szError = CalcThrStdForItemDA(Exp.ItemIndex)
                                     If Len(szError) Then GoTo LError
-                                    Exp2.ItemStatus(Exp2.ItemIndex) = clsItemList.Status.FinishedOK
+                                    Exp.ItemStatus(Exp.ItemIndex) = clsItemList.Status.FinishedOK
                                 End If
                             Else
-                                Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Correct! #" & gconstExp(13).varValue & _
+                                Call frmMain.SetStatus("** Item: " & TStr(Exp.ItemIndex + 1) & " Correct! #" & gconstExp(13).varValue & _
                                                        "/" & gconstExp(13).varValue)
                             End If
                         Else
-                            Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Correct! #" & gconstExp(13).varValue & _
+                            Call frmMain.SetStatus("** Item: " & TStr(Exp.ItemIndex + 1) & " Correct! #" & gconstExp(13).varValue & _
                                                    "/" & gconstExp(13).varValue)
                         End If
                     Else
-                        Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Correct! #" & TStr(j) & "/" & gconstExp(13).varValue)
+                        Call frmMain.SetStatus("** Item: " & TStr(Exp.ItemIndex + 1) & " Correct! #" & TStr(j) & "/" & gconstExp(13).varValue)
                     End If
                 Else
 
                     Call frmExp.ShowNextScreen("Nicht Richtig", System.Drawing.Color.Red)
 
-                    If Len(Exp2.Item(Exp2.ItemIndex, "CORRECT")) = 0 Then
-                        Exp2.Item(Exp2.ItemIndex, "CORRECT") = "0"
+                    If Len(Exp.Item(Exp.ItemIndex, "CORRECT")) = 0 Then
+                        Exp.Item(Exp.ItemIndex, "CORRECT") = "0"
                     Else
-                        Exp2.Item(Exp2.ItemIndex, "CORRECT") = Exp2.Item(Exp2.ItemIndex, "CORRECT") & " 0"
+                        Exp.Item(Exp.ItemIndex, "CORRECT") = Exp.Item(Exp.ItemIndex, "CORRECT") & " 0"
                     End If
 
-                    szResp = Split(Exp2.Item(Exp2.ItemIndex, "CORRECT"), " ")
+                    szResp = Split(Exp.Item(Exp.ItemIndex, "CORRECT"), " ")
 
                     If UBound(szResp) >= gconstExp(13).varValue Then
-                        ' Nothing assigned to an Integer gives 0, so the sum starts at zero.
-                        lEndPos = Nothing
+                        lCorrectSum = 0
                         ' Sums the N answers before the new wrong one. If all were correct, the
                         ' sum equals N and this wrong answer is a turnaround. Example with N = 2:
                         ' "1 1 0" sums to 2.
                         For i = 1 To gconstExp(13).varValue
-                            lEndPos += Val(szResp(UBound(szResp) - i))
+                            lCorrectSum += Val(szResp(UBound(szResp) - i))
                         Next i
 
-                        If lEndPos = gconstExp(13).varValue Then
+                        If lCorrectSum = gconstExp(13).varValue Then
                             Console.WriteLine("TURNAROUND")
 
-                            szResp = Split(Exp2.Item(Exp2.ItemIndex, "ALL ITDS"), " ")
-                            szResp2 = Split(Exp2.Item(Exp2.ItemIndex, "CORRECT"), " ")
+                            szResp = Split(Exp.Item(Exp.ItemIndex, "ALL ITDS"), " ")
+                            szResp2 = Split(Exp.Item(Exp.ItemIndex, "CORRECT"), " ")
                             If UBound(szResp) > UBound(szResp2) Then
                                 ReDim Preserve szResp(UBound(szResp2))
 
@@ -1646,39 +1645,39 @@ LNextPart:
                                         szError = szError & " " & szResp(i)
                                     Next i
                                 End If
-                                Exp2.Item(Exp2.ItemIndex, "ALL ITDS") = szError
+                                Exp.Item(Exp.ItemIndex, "ALL ITDS") = szError
                             End If
                             szITD = szResp(UBound(szResp))
-                            If Len(Exp2.Item(Exp2.ItemIndex, "TURNAROUNDS")) = 0 Then
-                                Exp2.Item(Exp2.ItemIndex, "TURNAROUNDS") = szITD
+                            If Len(Exp.Item(Exp.ItemIndex, "TURNAROUNDS")) = 0 Then
+                                Exp.Item(Exp.ItemIndex, "TURNAROUNDS") = szITD
                             Else
-                                Exp2.Item(Exp2.ItemIndex, "TURNAROUNDS") = Exp2.Item(Exp2.ItemIndex, "TURNAROUNDS") & " " & szITD
+                                Exp.Item(Exp.ItemIndex, "TURNAROUNDS") = Exp.Item(Exp.ItemIndex, "TURNAROUNDS") & " " & szITD
                             End If
 
-                            szResp2 = Split(Exp2.Item(Exp2.ItemIndex, "TURNAROUNDS"), " ")
+                            szResp2 = Split(Exp.Item(Exp.ItemIndex, "TURNAROUNDS"), " ")
 
                             If UBound(szResp2) + 1 >= glNta Then
-                                Exp2.ItemStatus(Exp2.ItemIndex) = clsItemList.Status.FinishedOK
-                                szError = CalcThrStdForItemDA(Exp2.ItemIndex)
+                                Exp.ItemStatus(Exp.ItemIndex) = clsItemList.Status.FinishedOK
+                                szError = CalcThrStdForItemDA(Exp.ItemIndex)
                                 If Len(szError) Then GoTo LError
                             End If
 
-                            Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Wrong! Number of Turnarounds: " & _
+                            Call frmMain.SetStatus("** Item: " & TStr(Exp.ItemIndex + 1) & " Wrong! Number of Turnarounds: " & _
                                                     TStr(UBound(szResp2) + 1) & "/" & TStr(glNta))
                         Else
-                            Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Wrong!")
+                            Call frmMain.SetStatus("** Item: " & TStr(Exp.ItemIndex + 1) & " Wrong!")
                         End If
                     Else
-                        Call frmMain.SetStatus("** Item: " & TStr(Exp2.ItemIndex + 1) & " Wrong!")
+                        Call frmMain.SetStatus("** Item: " & TStr(Exp.ItemIndex + 1) & " Wrong!")
                     End If
                 End If
 
 LNextPart2:
-                Call Exp2.SetOptimalColWidth()
+                Call Exp.SetOptimalColWidth()
 
-                Loop While Not Exp2.NextItem(glNumberInterleaved)
+                Loop While Not Exp.NextItem(glNumberInterleaved)
 
-                Exp2 = Nothing
+                Exp = Nothing
 
             End Select
             Call frmMain.SetStatus("Experiment finished.")
