@@ -208,14 +208,14 @@ Public Class frmSettings
         grdVar.EndEdit()
         For i = 0 To UBound(gconstExp)
             With gconstExp(i)
-                szConst(i) = Trim(CStr(grdConst.Rows(i).Cells(1).Value & ""))
+                szConst(i) = Trim(grdConst.Rows(i).Cells(1).Value & "")
                 If .Flags And VariableFlags.vfUpperCase Then szConst(i) = UCase(szConst(i))
                 szErrors.Add(CheckValue(.szName, szConst(i), .Flags, .dMin, .dMax, ""))
             End With
         Next
         For i = 0 To UBound(gvarExp)
             With gvarExp(i)
-                szVar(i) = Trim(CStr(grdVar.Rows(i).Cells(1).Value & ""))
+                szVar(i) = Trim(grdVar.Rows(i).Cells(1).Value & "")
                 If .Flags And VariableFlags.vfUpperCase Then szVar(i) = UCase(szVar(i))
                 If Len(szVar(i)) Then
                     For Each szEntry In Split(szVar(i), ";")
