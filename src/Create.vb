@@ -489,7 +489,7 @@ CreateStimulus_Error:
 
                 Dim szCondition As String, sIPOff As Double, sAAmpL As Double
                 Dim sAAmpR As Double, sBAmpL As Double, sBAmpR As Double
-                Dim szListParts() As String, sITD As Double
+                Dim sITD As Double
                 Dim sStepSize As Double
                 Dim lReCount As Long
                 Dim strTemp As String
